@@ -43,7 +43,7 @@ Public Class Convert
   End Sub
 
   Sub OpenStream(ByVal stm As Stream)
-    ReDim innerBytes(stm.Length)
+    ReDim innerBytes(CInt(stm.Length) - 1)
     stm.Read(innerBytes, 0, CInt(stm.Length))
   End Sub
 

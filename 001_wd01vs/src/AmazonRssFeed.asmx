@@ -1,0 +1,1 @@
+<%@ WebService Class="wd01vs.AmazonRssFeed2" %>

@@ -1,0 +1,1 @@
+<%@ Page Inherits="wd01vs.AmazonRssFeed" AutoEventWireup="false" %>
