@@ -13,8 +13,12 @@ Public Class AWSECommerceService
 
     Public Const NS As String = "http://webservices.amazon.com/AWSECommerceService/2005-10-05"
 
+    ' Read once before any instance is made: under Mono the base constructor turns the
+    ' configuration over to ASP.NET's, which has no appSettings outside a web site.
+    Private Shared ReadOnly Address As String = System.Configuration.ConfigurationManager.AppSettings("AWSECommerceService")
+
     Public Sub New()
-        Me.Url = System.Configuration.ConfigurationManager.AppSettings("AWSECommerceService")
+        Me.Url = Address
     End Sub
 
     <SoapDocumentMethod("http://soap.amazon.com", Use:=SoapBindingUse.Literal, ParameterStyle:=SoapParameterStyle.Bare)> _
