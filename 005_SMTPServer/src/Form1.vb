@@ -241,10 +241,11 @@ Public Class Form1
 
     Private Sub _OutputData(ByVal strDisp As String)
 
-        '表示文字の設定
-        DispDataBuf = strDisp
-
-        Me.Invoke(New AsyncServerDelegate(AddressOf AppOutputData))
+        '表示文字の設定(受信スレッド同士で上書きしないよう、UIスレッドで行う)
+        Me.Invoke(New AsyncServerDelegate(Sub()
+                                              DispDataBuf = strDisp
+                                              AppOutputData()
+                                          End Sub))
 
     End Sub
 
