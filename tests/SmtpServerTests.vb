@@ -10,6 +10,8 @@ Imports Xunit
 ''' 127.0.0.1 (see scripts/test.sh).
 ''' </summary>
 Public Class SmtpServerTests
+    Implements IDisposable
+
     Private form As SMTPServer.Form1
 
     ''' <summary>
@@ -35,6 +37,10 @@ Public Class SmtpServerTests
                     End Sub)
     End Sub
 
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If form IsNot Nothing Then form.Invoke(Sub() form.Close())
+    End Sub
+
     Private Function ListText() As String
         Return CStr(form.Invoke(Function() form.Controls("txtList").Text))
     End Function
@@ -42,67 +48,59 @@ Public Class SmtpServerTests
     Private Shared Function Connect(ByVal port As Integer) As TcpClient
         For attempt As Integer = 1 To 50
             Try
-                Return New TcpClient("127.0.0.1", port)
-            Catch ex As SocketException
+                Dim client As New TcpClient("127.0.0.1", port)
+                client.ReceiveTimeout = 10000
+                Return client
+            Catch ex As SocketException When attempt < 50
                 Thread.Sleep(100)
             End Try
         Next
-        Return New TcpClient("127.0.0.1", port)
+        Return Nothing
     End Function
 
     <Fact>
     Public Sub SmtpDialogue_GetsEachAnswer_AndTheListShowsItUntilCleared()
         Start("11025", "60", "120")
-        Try
-            Using client As TcpClient = Connect(11025)
-                client.ReceiveTimeout = 10000
-                Dim reader As New StreamReader(client.GetStream(), Encoding.ASCII)
-                Dim say = Function(line As String) As String
-                              Dim bytes As Byte() = Encoding.ASCII.GetBytes(line & vbCrLf)
-                              client.GetStream().Write(bytes, 0, bytes.Length)
-                              Return reader.ReadLine()
-                          End Function
+        Using client As TcpClient = Connect(11025)
+            Dim reader As New StreamReader(client.GetStream(), Encoding.ASCII)
+            Dim say = Function(line As String) As String
+                          Dim bytes As Byte() = Encoding.ASCII.GetBytes(line & vbCrLf)
+                          client.GetStream().Write(bytes, 0, bytes.Length)
+                          Return reader.ReadLine()
+                      End Function
 
-                Assert.Equal("220 Sample SMTP Server", reader.ReadLine())
-                Assert.Equal("250 OK", say("HELO client.example.jp"))
-                Assert.Equal("250 OK", say("MAIL FROM:<taro@example.jp>"))
-                Assert.Equal("250 OK", say("RCPT TO:<hanako@example.jp>"))
-                Assert.Equal("354 OK", say("DATA"))
-                Assert.Equal("250 OK", say("Subject: test" & vbCrLf & vbCrLf & "Hello" & vbCrLf & "."))
-                Assert.Equal("502 Command not implemented", say("NOOP"))
-                Assert.Equal("250 OK", say("RSET"))
-                Assert.Equal("250 OK", say("QUIT"))
-                Assert.Null(reader.ReadLine())
-            End Using
+            Assert.Equal("220 Sample SMTP Server", reader.ReadLine())
+            Assert.Equal("250 OK", say("HELO client.example.jp"))
+            Assert.Equal("250 OK", say("MAIL FROM:<taro@example.jp>"))
+            Assert.Equal("250 OK", say("RCPT TO:<hanako@example.jp>"))
+            Assert.Equal("354 OK", say("DATA"))
+            Assert.Equal("250 OK", say("Subject: test" & vbCrLf & vbCrLf & "Hello" & vbCrLf & "."))
+            Assert.Equal("502 Command not implemented", say("NOOP"))
+            Assert.Equal("250 OK", say("RSET"))
+            Assert.Equal("250 OK", say("QUIT"))
+            Assert.Null(reader.ReadLine())
+        End Using
 
-            Dim list As String = ListText()
-            Assert.Contains("■送信：220 Sample SMTP Server", list)
-            Assert.Contains("■受信したデータ：MAIL FROM:<taro@example.jp>", list)
-            Assert.Contains("■送信したデータ：354 OK", list)
-            form.Invoke(Sub() CType(form.Controls("btnClear"), Button).PerformClick())
-            Assert.Equal("", ListText())
-        Finally
-            form.Invoke(Sub() form.Close())
-        End Try
+        Dim list As String = ListText()
+        Assert.Contains("■送信：220 Sample SMTP Server", list)
+        Assert.Contains("■受信したデータ：MAIL FROM:<taro@example.jp>", list)
+        Assert.Contains("■送信したデータ：354 OK", list)
+        form.Invoke(Sub() CType(form.Controls("btnClear"), Button).PerformClick())
+        Assert.Equal("", ListText())
     End Sub
 
     <Fact>
     Public Sub IdleClient_GetsTimeOutCheck()
         Start("11026", "1", "1")
-        Try
-            Using client As TcpClient = Connect(11026)
-                client.ReceiveTimeout = 10000
-                Dim received As String = ""
-                Dim buffer(1023) As Byte
-                Do Until received.Contains("[TimeOutCheck]")
-                    Dim count As Integer = client.GetStream().Read(buffer, 0, buffer.Length)
-                    Assert.NotEqual(0, count)
-                    received &= Encoding.ASCII.GetString(buffer, 0, count)
-                Loop
-                Assert.StartsWith("220 Sample SMTP Server", received)
-            End Using
-        Finally
-            form.Invoke(Sub() form.Close())
-        End Try
+        Using client As TcpClient = Connect(11026)
+            Dim received As String = ""
+            Dim buffer(1023) As Byte
+            Do Until received.Contains("[TimeOutCheck]")
+                Dim count As Integer = client.GetStream().Read(buffer, 0, buffer.Length)
+                Assert.NotEqual(0, count)
+                received &= Encoding.ASCII.GetString(buffer, 0, count)
+            Loop
+            Assert.StartsWith("220 Sample SMTP Server", received)
+        End Using
     End Sub
 End Class

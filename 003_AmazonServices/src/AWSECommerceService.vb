@@ -4,8 +4,9 @@ Imports System.Web.Services.Protocols
 Imports System.Xml.Serialization
 
 ''' <summary>
-''' SOAP client of the book web service (document/literal). Its address is the appSettings value
-''' "AWSECommerceService" of the host program's config file.
+''' SOAP client of the book web service (document/literal); the classes below travel in its
+''' namespace. Its address is the appSettings value "AWSECommerceService" of the host program's
+''' config file.
 ''' </summary>
 <WebServiceBinding(Name:="AWSECommerceServiceBinding", [Namespace]:=AWSECommerceService.NS)> _
 Public Class AWSECommerceService
@@ -34,30 +35,25 @@ Public Class AWSECommerceService
     End Function
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class ItemLookup
     Public SubscriptionId As String
     <XmlElement("Request")> Public Request() As ItemLookupRequest
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class ItemLookupRequest
     <XmlElement("ItemId")> Public ItemId() As String
     <XmlElement("ResponseGroup")> Public ResponseGroup() As String
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class ItemLookupResponse
     <XmlElement("Items")> Public Items() As Items
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class ItemSearch
     Public SubscriptionId As String
     <XmlElement("Request")> Public Request() As ItemSearchRequest
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class ItemSearchRequest
     Public Author As String
     Public BrowseNode As String
@@ -69,17 +65,14 @@ Public Class ItemSearchRequest
     Public Title As String
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class ItemSearchResponse
     <XmlElement("Items")> Public Items() As Items
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class Items
     <XmlElement("Item")> Public Item() As Item
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class Item
     Public ASIN As String
     Public DetailPageURL As String
@@ -92,12 +85,10 @@ Public Class Item
     Public CustomerReviews As CustomerReviews
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class Image
     Public URL As String
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class ItemAttributes
     <XmlElement("Author")> Public Author() As String
     Public Binding As String
@@ -107,27 +98,22 @@ Public Class ItemAttributes
     Public Title As String
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class Price
     Public FormattedPrice As String
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class Offers
     <XmlElement("Offer")> Public Offer() As Offer
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class Offer
     <XmlElement("OfferListing")> Public OfferListing() As OfferListing
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class OfferListing
     Public Price As Price
 End Class
 
-<XmlType([Namespace]:=AWSECommerceService.NS)> _
 Public Class CustomerReviews
     Public AverageRating As Decimal
     Public TotalReviews As Integer
