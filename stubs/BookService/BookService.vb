@@ -62,8 +62,7 @@ Module BookService
             Next
         End If
         For Each term As String() In terms
-            Dim t As String() = term
-            books = books.Where(Function(b) Matches(b.<a:Item>.First(), t(0), If(t.Length > 1, t(1), "")))
+            books = books.Where(Function(b) Matches(b.<a:Item>.First(), term(0), If(term.Length > 1, term(1), "")))
         Next
 
         If request.<a:Sort>.Value = "salesrank" Then
