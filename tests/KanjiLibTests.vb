@@ -37,7 +37,10 @@ Public Class KanjiLibTests
         File.WriteAllBytes(source, bytes)
         Try
             Dim convert As New KanjiLib.Convert(Nothing)
-            convert.OpenFile(source)
+            ' Another reader that lets others only read, as with a read-only file.
+            Using reader As New FileStream(source, FileMode.Open, FileAccess.Read, FileShare.Read)
+                convert.OpenFile(source)
+            End Using
             Assert.Equal(Sample, convert.Text)
             convert.SaveFile(copy)
 

@@ -47,6 +47,32 @@ Public Class SearchModuleTests
     End Sub
 
     <Fact>
+    Public Sub CorruptCountFile_FailsOnlyTheRequestsThatReadIt()
+        File.WriteAllText(CountFile, "<NewDataSet><counter>")
+        Assert.Throws(Of WebException)(Function() Visit("http://www.google.co.jp/search?q=vb"))
+        Assert.Throws(Of WebException)(Function() Visit(Nothing))
+        File.Delete(CountFile)
+
+        Dim visits As Task(Of String)() = Enumerable.Range(0, 3).Select(Function(i) Task.Run(Function() Visit("http://www.google.co.jp/search?q=vb"))).ToArray()
+        Task.WaitAll(visits)
+        Assert.Contains("<font size='-1'>vb(3回)／</font>", WordTable(Visit(Nothing)))
+    End Sub
+
+    <Fact>
+    Public Sub BinaryFiles_PassThroughUnchanged()
+        Dim image As String = Path.Combine(Path.GetDirectoryName(CountFile), "bytes.png")
+        Dim bytes As Byte() = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
+        File.WriteAllBytes(image, bytes)
+        Try
+            Using client As New WebClient
+                Assert.Equal(bytes, client.DownloadData("http://127.0.0.1:8081/bytes.png"))
+            End Using
+        Finally
+            File.Delete(image)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CountFile_KeepsAtMost300Words_DroppingTheOldest()
         Dim counts As New DataSet
         Dim table As DataTable = counts.Tables.Add("counter")

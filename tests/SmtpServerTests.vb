@@ -58,19 +58,24 @@ Public Class SmtpServerTests
         Return Nothing
     End Function
 
+    Private Shared Function Send(ByVal client As TcpClient, ByVal reader As StreamReader, ByVal line As String) As String
+        Dim bytes As Byte() = Encoding.ASCII.GetBytes(line & vbCrLf)
+        client.GetStream().Write(bytes, 0, bytes.Length)
+        Return reader.ReadLine()
+    End Function
+
     <Fact>
     Public Sub SmtpDialogue_GetsEachAnswer_AndTheListShowsItUntilCleared()
         Start("11025", "60", "120")
         Using client As TcpClient = Connect(11025)
             Dim reader As New StreamReader(client.GetStream(), Encoding.ASCII)
-            Dim say = Function(line As String) As String
-                          Dim bytes As Byte() = Encoding.ASCII.GetBytes(line & vbCrLf)
-                          client.GetStream().Write(bytes, 0, bytes.Length)
-                          Return reader.ReadLine()
-                      End Function
+            Dim say = Function(line As String) Send(client, reader, line)
 
             Assert.Equal("220 Sample SMTP Server", reader.ReadLine())
-            Assert.Equal("250 OK", say("HELO client.example.jp"))
+            ' A command that arrives in two pieces, as a terminal client sends it.
+            client.GetStream().Write(Encoding.ASCII.GetBytes("HE"), 0, 2)
+            Thread.Sleep(300)
+            Assert.Equal("250 OK", say("LO client.example.jp"))
             Assert.Equal("250 OK", say("MAIL FROM:<taro@example.jp>"))
             Assert.Equal("250 OK", say("RCPT TO:<hanako@example.jp>"))
             Assert.Equal("354 OK", say("DATA"))
@@ -87,6 +92,27 @@ Public Class SmtpServerTests
         Assert.Contains("■送信したデータ：354 OK", list)
         form.Invoke(Sub() CType(form.Controls("btnClear"), Button).PerformClick())
         Assert.Equal("", ListText())
+    End Sub
+
+    <Fact>
+    Public Sub QuitBesideAnotherClient_LeavesItWorking_AndAClientThatCloses_IsDisconnected()
+        Start("11027", "60", "120")
+        Using first As TcpClient = Connect(11027)
+            Dim firstReader As New StreamReader(first.GetStream(), Encoding.ASCII)
+            Assert.Equal("220 Sample SMTP Server", firstReader.ReadLine())
+            Using second As TcpClient = Connect(11027)
+                Dim secondReader As New StreamReader(second.GetStream(), Encoding.ASCII)
+                Assert.Equal("220 Sample SMTP Server", secondReader.ReadLine())
+                Assert.Equal("250 OK", Send(second, secondReader, "HELO second.example.jp"))
+
+                Assert.Equal("250 OK", Send(first, firstReader, "QUIT"))
+                Assert.Null(firstReader.ReadLine())
+                Assert.Equal("250 OK", Send(second, secondReader, "MAIL FROM:<taro@example.jp>"))
+
+                second.Client.Shutdown(SocketShutdown.Send)
+                Assert.Null(secondReader.ReadLine())
+            End Using
+        End Using
     End Sub
 
     <Fact>

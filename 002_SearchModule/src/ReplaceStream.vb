@@ -29,11 +29,14 @@ Public Class ReplaceStream
 		Dim convert As New KanjiLib.Convert
 		convert.Bytes = MyBase.ToArray
 		convert.Encoding = Nothing
-		Dim intext As String = convert.Text
-		Dim result As String
-		' Each marker is replaced by a freshly loaded word table.
-		result = Regex.Replace(intext, "<!--\s*#SearchResult\s*-->", (New WordCounter).SearchResult(app), RegexOptions.IgnoreCase)
-		convert.Text = result
+		' Only text is searched for the marker; other content, such as images, passes through as it is.
+		If app.Response.ContentType.StartsWith("text/") Then
+			Dim intext As String = convert.Text
+			Dim result As String
+			' Each marker is replaced by a freshly loaded word table, taken literally ("$" is no substitution).
+			result = Regex.Replace(intext, "<!--\s*#SearchResult\s*-->", (New WordCounter).SearchResult(app).Replace("$", "$$"), RegexOptions.IgnoreCase)
+			convert.Text = result
+		End If
 		Dim output As Byte() = convert.Bytes
 
 		Me.originalStream.Write(output, 0, output.Length)

@@ -33,37 +33,40 @@ Public Class WordCounter
 		' The writer lock covers load, change and save together so that concurrent hits on the
 		' same page don't overwrite each other's counts.
 		Lock(app, True)
-		Me.Load(app)
+		Try
+			Me.Load(app)
 
-		' Lowercased so case variants share one row.
-		searchWord = searchWord.ToLower
+			' Lowercased so case variants share one row.
+			searchWord = searchWord.ToLower
 
-		Dim view As New DataView(counterTable)
-		Dim index As Integer
-		view.Sort = "word"
-		index = view.Find(searchWord)
+			Dim view As New DataView(counterTable)
+			Dim index As Integer
+			view.Sort = "word"
+			index = view.Find(searchWord)
 
-		If index >= 0 Then
-			view.Item(index).Item("count") = CInt(view(index)("count")) + 1
-			view.Item(index).Item("time") = DateTime.Now
-		Else
-			With view.AddNew
-				.Item("word") = searchWord
-				.Item("count") = 1
-				.Item("time") = DateTime.Now
-				.EndEdit()
-			End With
-		End If
+			If index >= 0 Then
+				view.Item(index).Item("count") = CInt(view(index)("count")) + 1
+				view.Item(index).Item("time") = DateTime.Now
+			Else
+				With view.AddNew
+					.Item("word") = searchWord
+					.Item("count") = 1
+					.Item("time") = DateTime.Now
+					.EndEdit()
+				End With
+			End If
 
-		' Only one row is added per call, so deleting the single oldest time keeps the table
-		' at 300 rows or fewer.
-		If view.Count > SaveMaxCount Then
-			view.Sort = "time"
-			view.Delete(0)
-		End If
+			' Only one row is added per call, so deleting the single oldest time keeps the table
+			' at 300 rows or fewer.
+			If view.Count > SaveMaxCount Then
+				view.Sort = "time"
+				view.Delete(0)
+			End If
 
-		Me.Save(app)
-		Me.Unlock(app, True)
+			Me.Save(app)
+		Finally
+			Me.Unlock(app, True)
+		End Try
 	End Sub
 
 	Private Function GetCountFileName(ByVal app As HttpApplication) As String
@@ -95,10 +98,12 @@ Public Class WordCounter
 	Private Const LockTimeOut As Integer = 5000
 	Private Function GetLockObject(ByVal app As HttpApplication) As ReaderWriterLock
 		Dim FileName As String = Me.GetCountFileName(app)
-		If Not lockHash.ContainsKey(FileName) Then
-			lockHash(FileName) = New ReaderWriterLock
-		End If
-		Return lockHash(FileName)
+		SyncLock lockHash
+			If Not lockHash.ContainsKey(FileName) Then
+				lockHash(FileName) = New ReaderWriterLock
+			End If
+			Return lockHash(FileName)
+		End SyncLock
 	End Function
 
 	Private Sub Lock(ByVal app As HttpApplication, ByVal isWrite As Boolean)
@@ -120,8 +125,11 @@ Public Class WordCounter
 	Public Function SearchResult(ByVal app As HttpApplication) As String
 		' The lock only covers reading; sorting and rendering use the in-memory copy.
 		Me.Lock(app, False)
-		Me.Load(app)
-		Me.Unlock(app, False)
+		Try
+			Me.Load(app)
+		Finally
+			Me.Unlock(app, False)
+		End Try
 
 		Dim view As New DataView(counterTable)
 		view.Sort = "count desc"

@@ -37,7 +37,7 @@ Public Class Convert
   End Property
 
   Sub OpenFile(ByVal filename As String)
-    Using fs As New FileStream(filename, IO.FileMode.Open)
+    Using fs As New FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read)
       OpenStream(fs)
     End Using
   End Sub

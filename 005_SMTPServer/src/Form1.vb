@@ -108,6 +108,7 @@ Public Class Form1
         Next
 
         CmdString = Mid(HdString, 1, 4)
+        If SMTPDataFlg(WaitNum) = 2 Then CmdString = "" 'DATA受信中の本文はコマンドとして扱わない
         Select Case CmdString
             Case "HELO"
                 SyoriKbn = "250 OK"
@@ -161,13 +162,6 @@ Public Class Form1
         End Select
 
 
-        '送信Mode
-        If SyoriKbn <> "" Then
-            _SendOne(Client, System.Text.Encoding.Default.GetBytes(SyoriKbn & vbCrLf))
-
-            _OutputData("■送信したデータ：" & SyoriKbn & vbCrLf)
-        End If
-
         If InStr(HdString, vbCrLf) > 0 Then
             state.sb.Remove(0, state.sb.Length) '先頭からすべて削除
             SMTPSendBuff(WaitNum) = SMTPSendBuff(WaitNum) & HdString
@@ -176,6 +170,13 @@ Public Class Form1
         If SMTPDataFlg(WaitNum) < 4 Then
             '再度リスンを開始する
             Client.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)
+        End If
+
+        '送信Mode(QUITの応答の送信完了で切断されるため、状態の参照より後に送る)
+        If SyoriKbn <> "" Then
+            _SendOne(Client, System.Text.Encoding.Default.GetBytes(SyoriKbn & vbCrLf))
+
+            _OutputData("■送信したデータ：" & SyoriKbn & vbCrLf)
         End If
 
     End Sub
@@ -225,13 +226,7 @@ Public Class Form1
         Next
 
 
-        If SMTPDataFlg(WaitNum) = 4 Then
-            For i = WaitNum To ClientAccesses.Count - 1
-                SMTPDataFlg(i) = SMTPDataFlg(i + 1)
-                SMTPDParam(i) = SMTPDParam(i + 1)
-                SMTPSendBuff(i) = SMTPSendBuff(i + 1)
-            Next
-
+        If WaitNum > 0 AndAlso SMTPDataFlg(WaitNum) = 4 Then
             _DisconnectionUser(SocketHandler)
         End If
 
@@ -259,12 +254,12 @@ Public Class Form1
         MREventReceiveList = New ArrayList
 
         For i = 0 To _ThreadNumber - 1
-            MREventReceiveList.Add(MREventReceive)
+            MREventReceiveList.Add(New ManualResetEvent(False)) 'スレッドごとのイベント
             ReDim Preserve ReceiveThread(i + 1)
             ReDim Preserve ThreadUserCount(i + 1)
             ThreadUserCount(i) = 0
             ReceiveThread(i) = New Thread(AddressOf Receive)
-            ReceiveThread(i).Start()
+            ReceiveThread(i).Start(i)
         Next
 
         AcceptThread = New Thread(AddressOf Accept)
@@ -326,25 +321,27 @@ Public Class Form1
         SocketHandler = CType(ar.AsyncState.EndAccept(ar), Socket)
         MREventAccept.Set()
 
-        ClientAccesses.Add(SocketHandler)
+        SyncLock ClientAccesses
+            ClientAccesses.Add(SocketHandler)
 
-        UserCount = ThreadUserCount(0)
-        UserCountNum = 0
-        For ir = 1 To _ThreadNumber - 1
-            If UserCount > ThreadUserCount(ir) Then
-                UserCount = ThreadUserCount(ir)
-                UserCountNum = ir
-            End If
-        Next
+            UserCount = ThreadUserCount(0)
+            UserCountNum = 0
+            For ir = 1 To _ThreadNumber - 1
+                If UserCount > ThreadUserCount(ir) Then
+                    UserCount = ThreadUserCount(ir)
+                    UserCountNum = ir
+                End If
+            Next
 
-        ir = UserCountNum
-        ReDim Preserve Thread_ClientAccesses(ClientAccesses.Count)
-        Thread_ClientAccesses(ClientAccesses.Count) = ir
-        ThreadUserCount(ir) = ThreadUserCount(ir) + 1
+            ir = UserCountNum
+            ReDim Preserve Thread_ClientAccesses(ClientAccesses.Count)
+            Thread_ClientAccesses(ClientAccesses.Count) = ir
+            ThreadUserCount(ir) = ThreadUserCount(ir) + 1
 
-        ReDim Preserve Time_ClientAccesses(ClientAccesses.Count)
+            ReDim Preserve Time_ClientAccesses(ClientAccesses.Count)
 
-        Time_ClientAccesses(ClientAccesses.Count) = DateTime.Now 'タイムアウトの判定をクライアントと紐付けるための配列
+            Time_ClientAccesses(ClientAccesses.Count) = DateTime.Now 'タイムアウトの判定をクライアントと紐付けるための配列
+        End SyncLock
 
 
         AppCallbackAccept(SocketHandler)
@@ -359,15 +356,15 @@ Public Class Form1
 
     End Sub
 
-    Private Sub Receive()
+    Private Sub Receive(ByVal ThreadNo As Object)
         'セットされたイベントを元に非同期受信開始
 
         Dim state As StateObject
 
-        MREventReceive = CType(MREventReceiveList(MREventReceiveList.Count - 1), ManualResetEvent)
+        Dim MREventThread As ManualResetEvent = CType(MREventReceiveList(ThreadNo), ManualResetEvent)
 
         While True
-            MREventReceive.WaitOne()
+            MREventThread.WaitOne()
 
             state = New StateObject
             ReDim state.buffer(_buffer_size)
@@ -378,7 +375,7 @@ Public Class Form1
             FSocketHandler.BeginReceive(state.buffer, 0, _buffer_size, _
             0, New AsyncCallback(AddressOf CallbackReceive), state)
 
-            MREventReceive.Reset()
+            MREventThread.Reset()
 
             WaitFlg.Flg = 0
             MREventUser.Set()
@@ -410,6 +407,9 @@ Public Class Form1
             If _TimeOutCheckType <> "NoCheck" Then
                 TimeSet(Client)
             End If
+        Else
+            '切断されたユーザーを除去する
+            _DisconnectionUser(Client)
         End If
 
     End Sub
@@ -422,12 +422,15 @@ Public Class Form1
 
         Catch e As Exception
             Dim i As Integer
-            For i = 0 To ClientAccesses.Count - 1
-                If CType(ClientAccesses(i), Socket) Is SocketHandler Then
-                    RemoveUser(i)
-                    Exit For
-                End If
-            Next
+            SyncLock ClientAccesses
+                For i = 0 To ClientAccesses.Count - 1
+                    If CType(ClientAccesses(i), Socket) Is SocketHandler Then
+                        RemoveUser(i)
+                        Exit For
+                    End If
+                Next
+            End SyncLock
+            SocketHandler.Close()
         End Try
 
     End Sub
@@ -466,7 +469,14 @@ Public Class Form1
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
         '非同期送信完了時呼ばれる
 
-        Dim i As Integer = ar.AsyncState.EndSend(ar)
+        Dim i As Integer
+        Try
+            i = ar.AsyncState.EndSend(ar)
+        Catch
+            '送信に失敗した場合は、接続が切断されたとみなしてユーザーを除去する
+            _DisconnectionUser(CType(ar.AsyncState, Socket))
+            Exit Sub
+        End Try
 
         If _TimeOutCheckType <> "NoCheck" Then
             TimeSet(CType(ar.AsyncState, Socket))
@@ -480,13 +490,15 @@ Public Class Form1
 
         Dim i As Integer
 
-        For i = 0 To ClientAccesses.Count - 1
-            If CType(ClientAccesses(i), Socket) Is SocketHandler Then
-                Time_ClientAccesses(i + 1) = Now()
-                'クライアントと関連付けられた配列がClientAccessesと同期を取れない可能性がある為修正
-                Exit For
-            End If
-        Next
+        SyncLock ClientAccesses
+            For i = 0 To ClientAccesses.Count - 1
+                If CType(ClientAccesses(i), Socket) Is SocketHandler Then
+                    Time_ClientAccesses(i + 1) = Now()
+                    'クライアントと関連付けられた配列がClientAccessesと同期を取れない可能性がある為修正
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
     End Sub
 
@@ -496,16 +508,22 @@ Public Class Form1
         'ユーザーを除去する
 
         Dim i As Integer
-        For i = 0 To ClientAccesses.Count - 1
-            If CType(ClientAccesses(i), Socket) Is SocketHandler Then
-                RemoveUser(i)
-                Exit For
-            End If
-        Next
+        SyncLock ClientAccesses
+            For i = 0 To ClientAccesses.Count - 1
+                If CType(ClientAccesses(i), Socket) Is SocketHandler Then
+                    RemoveUser(i)
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
         AppDisconnectionUser(SocketHandler)
 
-        SocketHandler.Shutdown(SocketShutdown.Both)
+        Try
+            SocketHandler.Shutdown(SocketShutdown.Both)
+        Catch
+            '既に切断または解放されている場合
+        End Try
         SocketHandler.Close()
 
     End Sub
@@ -520,6 +538,9 @@ Public Class Form1
         For i = uIndex + 1 To ClientAccesses.Count - 1
             Thread_ClientAccesses(i) = Thread_ClientAccesses(i + 1)
             Time_ClientAccesses(i) = Time_ClientAccesses(i + 1)
+            SMTPDataFlg(i) = SMTPDataFlg(i + 1)
+            SMTPDParam(i) = SMTPDParam(i + 1)
+            SMTPSendBuff(i) = SMTPSendBuff(i + 1)
         Next
         ClientAccesses.RemoveAt(uIndex)
 
