@@ -421,16 +421,7 @@ Public Class Form1
             0, New AsyncCallback(AddressOf CallbackSend), SocketHandler)
 
         Catch e As Exception
-            Dim i As Integer
-            SyncLock ClientAccesses
-                For i = 0 To ClientAccesses.Count - 1
-                    If CType(ClientAccesses(i), Socket) Is SocketHandler Then
-                        RemoveUser(i)
-                        Exit For
-                    End If
-                Next
-            End SyncLock
-            SocketHandler.Close()
+            _DisconnectionUser(SocketHandler)
         End Try
 
     End Sub
