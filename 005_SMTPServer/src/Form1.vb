@@ -101,7 +101,7 @@ Public Class Form1
 
 
         For i = 0 To ClientAccesses.Count - 1
-            If CType(ClientAccesses(i), Socket) Is Client Then
+            If ClientAccesses(i) Is Client Then
                 WaitNum = i + 1
                 Exit For
             End If
@@ -169,7 +169,7 @@ Public Class Form1
 
         If SMTPDataFlg(WaitNum) < 4 Then
             '再度リスンを開始する
-            Client.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)
+            Client.BeginReceive(state.buffer, 0, _buffer_size, 0, New AsyncCallback(AddressOf CallbackReceive), state)
         End If
 
         '送信Mode(QUITの応答の送信完了で切断されるため、状態の参照より後に送る)
@@ -219,7 +219,7 @@ Public Class Form1
 
         '引数SocketHandlerから、WaitNumを算出する
         For i = 0 To ClientAccesses.Count - 1
-            If CType(ClientAccesses(i), Socket) Is SocketHandler Then
+            If ClientAccesses(i) Is SocketHandler Then
                 WaitNum = i + 1
                 Exit For
             End If
@@ -460,9 +460,8 @@ Public Class Form1
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
         '非同期送信完了時呼ばれる
 
-        Dim i As Integer
         Try
-            i = ar.AsyncState.EndSend(ar)
+            ar.AsyncState.EndSend(ar)
         Catch
             '送信に失敗した場合は、接続が切断されたとみなしてユーザーを除去する
             _DisconnectionUser(CType(ar.AsyncState, Socket))
@@ -483,7 +482,7 @@ Public Class Form1
 
         SyncLock ClientAccesses
             For i = 0 To ClientAccesses.Count - 1
-                If CType(ClientAccesses(i), Socket) Is SocketHandler Then
+                If ClientAccesses(i) Is SocketHandler Then
                     Time_ClientAccesses(i + 1) = Now()
                     'クライアントと関連付けられた配列がClientAccessesと同期を取れない可能性がある為修正
                     Exit For
@@ -501,7 +500,7 @@ Public Class Form1
         Dim i As Integer
         SyncLock ClientAccesses
             For i = 0 To ClientAccesses.Count - 1
-                If CType(ClientAccesses(i), Socket) Is SocketHandler Then
+                If ClientAccesses(i) Is SocketHandler Then
                     RemoveUser(i)
                     Exit For
                 End If
