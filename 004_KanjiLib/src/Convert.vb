@@ -83,9 +83,9 @@ Public Class Convert
 
   '文字コードを推定する
   Private Sub DetectCode()
-    Dim iso2022jpFlg As Boolean = False
-    Dim euc3ByteFlg As Boolean = False
-    Dim euc4ByteFlg As Boolean = False
+    Dim notEucFlg As Boolean = False
+    Dim notUtf8Flg As Boolean = False
+    Dim notSjisFlg As Boolean = False
     Dim iso2022jpStk As New Stack        'ISO-2022-JP
     Dim sjis2ByteStk As New Stack        'ShiftJIS
     Dim euc2ByteStk As New Stack         'EUC
@@ -136,12 +136,12 @@ Public Class Convert
       Else
         If sjis2ByteStk.Count = 1 Then
           ' A byte outside the trail range after a lead byte removes Shift_JIS as a candidate
-          ' through euc4ByteFlg.
+          ' through notSjisFlg.
           If (b >= 64 And b <= 126) Or (b >= 128 And b <= 252) Then
-            Dim a As Byte = sjis2ByteStk.Pop()
+            sjis2ByteStk.Pop()
             sjisByteCnt += 1
           Else
-            euc4ByteFlg = True    'EUC2Byte混在は考えない
+            notSjisFlg = True    'EUC2Byte混在は考えない
           End If
         End If
       End If
@@ -176,7 +176,7 @@ Public Class Convert
                 utf8Stk.Push(a)
                 utf8Stk.Push(b)
               Else
-                euc3ByteFlg = True
+                notUtf8Flg = True
               End If
             Case 2
               Dim a As Byte = utf8Stk.Pop()
@@ -184,7 +184,7 @@ Public Class Convert
               If (a >= 128 And a <= 191) And (c >= 224 And c <= 239) Then
                 utf8_2ByteCnt += 1
               Else
-                euc3ByteFlg = True
+                notUtf8Flg = True
               End If
           End Select
       End Select
@@ -192,9 +192,9 @@ Public Class Convert
     Next
 
     ' Each flag zeroes one count, so that candidate cannot win.
-    If euc3ByteFlg Then utf8_2ByteCnt = 0
-    If euc4ByteFlg Then sjisByteCnt = 0
-    If iso2022jpFlg Then eucByteCnt = 0
+    If notUtf8Flg Then utf8_2ByteCnt = 0
+    If notSjisFlg Then sjisByteCnt = 0
+    If notEucFlg Then eucByteCnt = 0
 
     ' A candidate wins only with a strictly higher count. Ties fall to UTF-8, so Shift_JIS 5 and
     ' EUC-JP 5 give UTF-8.
