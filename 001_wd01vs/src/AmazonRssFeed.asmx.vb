@@ -121,7 +121,7 @@ Public Class AmazonRssFeed2
         elemTitle.InnerText = CStr(drv("title"))
         elemItem.AppendChild(elemTitle)
 
-        elemDesc.InnerText = CStr(drv("listprice").ToString & "; " & drv("author") & "; " & drv("publicationDate") & "; " & drv("publisher") & "; " & String.Format("評価( {0} )", drv("AverageRating")) & "; " & String.Format("ランク( {0} )", drv("SalesRank")))
+        elemDesc.InnerText = drv("listprice").ToString & "; " & drv("author") & "; " & drv("publicationDate") & "; " & drv("publisher") & "; " & String.Format("評価( {0} )", drv("AverageRating")) & "; " & String.Format("ランク( {0} )", drv("SalesRank"))
         elemItem.AppendChild(elemDesc)
 
         elemLink.InnerText = CStr(drv("AmazonURL"))

@@ -95,7 +95,7 @@ Public Class AmazonRssFeed
         ' Fields are joined with "; ". A price of 2100, a rating of 4.5 and a rank of 120 end as
         ' "2100; ...; 評価( 4.5 ); ランク( 120 )". DBNull formats as an empty string, so a missing
         ' rating gives "評価(  )".
-        elemDesc.InnerText = CStr(drv("listprice").ToString & "; " & drv("author") & "; " & drv("publicationDate") & "; " & drv("publisher") & "; " & String.Format("評価( {0} )", drv("AverageRating")) & "; " & String.Format("ランク( {0} )", drv("SalesRank")))
+        elemDesc.InnerText = drv("listprice").ToString & "; " & drv("author") & "; " & drv("publicationDate") & "; " & drv("publisher") & "; " & String.Format("評価( {0} )", drv("AverageRating")) & "; " & String.Format("ランク( {0} )", drv("SalesRank"))
         elemItem.AppendChild(elemDesc)
 
         elemLink.InnerText = CStr(drv("AmazonURL"))
