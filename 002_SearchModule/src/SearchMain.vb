@@ -76,11 +76,11 @@ Public Class SearchMain
 		End If
 
 		Dim q() As String = query.Substring(1).Split(New Char() {"&"c})
-		For Each i As String In q
-			Dim at() As String = i.Split(New Char() {"="c})
+		For Each pair As String In q
+			Dim nameValue() As String = pair.Split(New Char() {"="c})
 			' Pairs without exactly one "=" are skipped; a repeated name keeps its last value.
-			If at.Length = 2 Then
-				result(at(0)) = HttpUtility.UrlDecodeToBytes(at(1))
+			If nameValue.Length = 2 Then
+				result(nameValue(0)) = HttpUtility.UrlDecodeToBytes(nameValue(1))
 			End If
 		Next
 		Return result
